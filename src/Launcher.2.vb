@@ -1,6 +1,6 @@
 Imports System.ComponentModel
 
-Public Class Launcher
+Partial Public Class Launcher
 
     Public Class MotorcadeConfig
         Public lversion As String = ""

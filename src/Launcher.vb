@@ -1,6 +1,6 @@
 Imports System.Diagnostics, System.Net, System.IO
 
-Public Class Launcher
+Partial Public Class Launcher
     Dim WithEvents provGeo As New System.Device.Location.GeoCoordinateWatcher
     Private libPath As String
     Private csArgs As String
@@ -43,7 +43,7 @@ Public Class Launcher
             Return
         End If
     End Sub
-    Private Sub Launcher_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub Launcher_Shown(sender As Object, e As EventArgs) Handles MyBase.Shown
         Try
             ' No permission prompt and at most one second of waiting; failures are ignored so
             ' startup continues.
@@ -52,6 +52,7 @@ Public Class Launcher
         End Try
 
         Me.Text += " : " & Reflection.Assembly.GetExecutingAssembly.GetName.Version.ToString 'Displays the Version in the form caption
+        setDefaultAppSettings()
         uname = My.Settings.loginUsername
         Dim uIP = My.Settings.loginUserIP
         Dim uKey = My.Settings.loginUserKey
@@ -98,12 +99,18 @@ Public Class Launcher
         If value Is Nothing Then value = ""
         ' A run of backslashes before a quote is doubled and the quote escaped, so Windows
         ' argument parsing gives back the original text: a\"b becomes a\\\"b.
-        Dim escaped = Text.RegularExpressions.Regex.Replace(value, "(\\*)""", "$1$1\""")
+        Dim escaped = System.Text.RegularExpressions.Regex.Replace(value, "(\\*)""", "$1$1\""")
         ' Trailing backslashes are doubled so they cannot escape the closing quote added next:
         ' C:\dir\ becomes "C:\dir\\".
-        escaped = Text.RegularExpressions.Regex.Replace(escaped, "(\\+)$", "$1$1")
+        escaped = System.Text.RegularExpressions.Regex.Replace(escaped, "(\\+)$", "$1$1")
         Return """" & escaped & """"
     End Function
+
+    Private Sub logProgress(message As String)
+        Dim logFolder = libPath & "motorcade/login/"
+        Directory.CreateDirectory(logFolder)
+        File.AppendAllText(logFolder & "launcher.log", System.DateTime.Now & " " & message & vbCrLf)
+    End Sub
 
     Private Shared Function getUserAgent(version As String) As String
 
