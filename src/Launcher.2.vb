@@ -117,6 +117,8 @@ Partial Public Class Launcher
                 Return
             End If
             _storelogintoken = stoken
+            My.Settings.loginUsername = username
+            My.Settings.loginUserKey = stoken
         Catch ex As Exception
             MessageBox.Show("Communication Error: " & ex.Message(), "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return
