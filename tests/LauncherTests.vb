@@ -76,8 +76,9 @@ Public Class LauncherTests
 
             Dim opened = LauncherRun.Lines(BrowserLog).Length
             LauncherRun.ClickLink(run.Form.lblAgreeLink)
+            Assert.True(run.Pump(Function() LauncherRun.Lines(BrowserLog).Length > opened))
             GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(run.Form.PictureBox1, {EventArgs.Empty})
-            Assert.True(run.Pump(Function() LauncherRun.Lines(BrowserLog).Length >= opened + 2))
+            Assert.True(run.Pump(Function() LauncherRun.Lines(BrowserLog).Length > opened + 1))
             Assert.Equal({"https://www.store-portal.example/portal/pages/?id=User-Agreement", "https://www.store-portal.example/portal/"},
                          LauncherRun.Lines(BrowserLog).Skip(opened))
         End Using
