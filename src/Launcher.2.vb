@@ -96,7 +96,7 @@ Partial Public Class Launcher
 
         pbWait.Visible = True
         If Not StoreLoginWorker.IsBusy Then
-            StoreLoginWorker.RunWorkerAsync()
+            StoreLoginWorker.RunWorkerAsync({username, password})
         End If
     End Sub
 
@@ -104,23 +104,23 @@ Partial Public Class Launcher
         Try
             _storelogintoken = ""
 
-            Dim username = txtUsername.Text.Trim()
-            Dim password = txtPassword.Text.Trim()
+            Dim username As String = e.Argument(0)
+            Dim password As String = e.Argument(1)
 
             Dim stoken As String = wb.GetLoginTokenFromStore(username, password, _serialkey)
             If String.IsNullOrEmpty(stoken) Then
-                MessageBox.Show("Communication Error: Login Token not found", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                e.Result = "Communication Error: Login Token not found"
                 Return
             End If
             If Not stoken.Contains("LOGIN_") Then
-                MessageBox.Show("Communication Error: Unable to fetch Login Token", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                e.Result = "Communication Error: Unable to fetch Login Token"
                 Return
             End If
             _storelogintoken = stoken
             My.Settings.loginUsername = username
             My.Settings.loginUserKey = stoken
         Catch ex As Exception
-            MessageBox.Show("Communication Error: " & ex.Message(), "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            e.Result = "Communication Error: " & ex.Message()
             Return
         End Try
     End Sub
@@ -128,6 +128,9 @@ Partial Public Class Launcher
     Private Sub StoreLoginAttempt_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs) Handles StoreLoginWorker.RunWorkerCompleted
         pbWait.Visible = False
 
+        If e.Result IsNot Nothing Then
+            MessageBox.Show(e.Result, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+        End If
         If Not String.IsNullOrEmpty(_storelogintoken) Then
             Dim logonurl = "https://www.store-portal.example/portal/login/LoginExternal.jsp?ltoken=" + _storelogintoken
             wb.OpenLinkInBrowser(logonurl)

@@ -15,6 +15,8 @@ Friend Class LauncherRun
         Dim setup = CType(GetType(AppDomain).GetProperty("SetupInformationNoCopy", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(AppDomain.CurrentDomain), AppDomainSetup)
         If Not setup.ApplicationBase.EndsWith("/") Then setup.ApplicationBase &= "/"
         ClientFolder = AppDomain.CurrentDomain.BaseDirectory & "motorcade/"
+        ' A control used from another thread than its own throws, as under a debugger on Windows.
+        Control.CheckForIllegalCrossThreadCalls = True
     End Sub
 
     Public Shared ReadOnly Home As String = Environment.GetEnvironmentVariable("STORELAUNCHER_HOME")
