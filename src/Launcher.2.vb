@@ -268,6 +268,9 @@ Partial Public Class Launcher
                 btnLogin.BackColor = _loginBackColor
                 btnLogin.ForeColor = _loginForeColor
             End If
+        Else
+            btnLogin.BackColor = _loginBackColor
+            btnLogin.ForeColor = _loginForeColor
         End If
     End Sub
 

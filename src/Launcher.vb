@@ -68,7 +68,7 @@ Partial Public Class Launcher
         Dim motorString As String
         If File.Exists(authFile) Then
             Dim read = New StreamReader(authFile)
-            motorString = read.ReadLine
+            motorString = If(read.ReadLine, "")
             read.Close()
             ' Only the first line is used; with the prefix stripped, the remaining text becomes
             ' the -authstatus value.

@@ -219,7 +219,7 @@ Public Class WebCodeStoreLauncher
 
                 paramlist.Add("do", "login")
                 paramlist.Add("u", Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes(loginusername)))
-                paramlist.Add("p", Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes(loginpassword)))
+                paramlist.Add("p", Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(loginpassword)))
                 paramlist.Add("s", userserialkey)
                 paramlist.Add("v", GetLauncherVersion())
 
@@ -378,15 +378,15 @@ Public Class WebCodeStoreLauncher
                 newStream.Write(bytes, 0, bytes.Length)
                 newStream.Close()
             End If
-            Dim hwresponse As HttpWebResponse = hwrequest.GetResponse()
-            ' GetResponse throws on 4xx and 5xx, so those come back as "Error: ...". Any other
-            ' non-OK status that does not throw returns "".
-            If hwresponse.StatusCode = HttpStatusCode.OK Then
-                Dim responseStream As StreamReader =
-                  New StreamReader(hwresponse.GetResponseStream())
-                responseData = responseStream.ReadToEnd()
-            End If
-            hwresponse.Close()
+            Using hwresponse As HttpWebResponse = hwrequest.GetResponse()
+                ' GetResponse throws on 4xx and 5xx, so those come back as "Error: ...". Any other
+                ' non-OK status that does not throw returns "".
+                If hwresponse.StatusCode = HttpStatusCode.OK Then
+                    Dim responseStream As StreamReader =
+                      New StreamReader(hwresponse.GetResponseStream())
+                    responseData = responseStream.ReadToEnd()
+                End If
+            End Using
         Catch e As Exception
             responseData = "Error: " + e.Message
         End Try

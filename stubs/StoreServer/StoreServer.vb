@@ -117,7 +117,7 @@ Module StoreServer
                 Return
             End If
             Dim user = Encoding.ASCII.GetString(Convert.FromBase64String(form("u")))
-            Dim password = Encoding.ASCII.GetString(Convert.FromBase64String(form("p")))
+            Dim password = Encoding.UTF8.GetString(Convert.FromBase64String(form("p")))
             Dim known = File.ReadAllLines(Path.Combine(folder, "users.txt")).Contains(user & ":" & password)
             Dim answerText = If(known, "LOGIN_" & Convert.ToHexString(RandomNumberGenerator.GetBytes(16)), "DENIED")
             SyncLock hostCerts
