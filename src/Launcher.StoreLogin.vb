@@ -100,7 +100,7 @@ Partial Public Class Launcher
         End If
     End Sub
 
-    Private Sub StoreLoginAttempt_DoWork(sender As Object, e As DoWorkEventArgs) Handles StoreLoginWorker.DoWork
+    Private Sub StoreLoginWorker_DoWork(sender As Object, e As DoWorkEventArgs) Handles StoreLoginWorker.DoWork
         Try
             _storelogintoken = ""
 
@@ -125,7 +125,7 @@ Partial Public Class Launcher
         End Try
     End Sub
 
-    Private Sub StoreLoginAttempt_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs) Handles StoreLoginWorker.RunWorkerCompleted
+    Private Sub StoreLoginWorker_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs) Handles StoreLoginWorker.RunWorkerCompleted
         pbWait.Visible = False
 
         If e.Result IsNot Nothing Then
@@ -247,7 +247,7 @@ Partial Public Class Launcher
         updateLoginButtonBackgroundColor()
     End Sub
 
-    Private Sub lnkAgree_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles lblAgreeLink.LinkClicked
+    Private Sub lblAgreeLink_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles lblAgreeLink.LinkClicked
         wb.OpenLinkInBrowser("https://www.store-portal.example/portal/pages/?id=User-Agreement")
     End Sub
 
