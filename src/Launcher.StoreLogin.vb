@@ -193,7 +193,7 @@ Partial Public Class Launcher
                 End If
                 Dim lversion = lc.lversion
                 If Not String.IsNullOrEmpty(lversion) Then
-                    If Not lversion.ToLower().Equals("v7".ToLower()) Then
+                    If Not lversion.ToLower().Equals(WebCodeStoreLauncher.LAUNCHER_VERSION.ToLower()) Then
                         ShowUpdateLabelMessage()
                     End If
                 End If
