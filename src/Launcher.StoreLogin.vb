@@ -198,9 +198,9 @@ Partial Public Class Launcher
                     End If
                 End If
 
-                Dim ladesturl = lc.llaunchurl
-                If Not String.IsNullOrEmpty(ladesturl) Then
-                    wb.SetLoginURLForStoreAlternate(ladesturl)
+                Dim launchurl = lc.llaunchurl
+                If Not String.IsNullOrEmpty(launchurl) Then
+                    wb.SetLoginURLForStoreAlternate(launchurl)
                 End If
 
                 _loginConfigChecked = True
