@@ -75,14 +75,13 @@ Partial Public Class Launcher
             motorString = motorString.Replace("status=authenticated login='", "")
             status = motorString
         End If
-        ' This exits on its first pass, so a missing file or empty status stops before any launch
-        ' and before Close.
-        While (status = "Unknown" Or status.Equals(""))
+        ' A missing file or empty status stops before any launch and before Close.
+        If status = "Unknown" Or status.Equals("") Then
             ' user may be an imposter who is directly launching agenda hack that should not be logged.
             ' Since Launch only allowed via Login-JS we can safely assume we are dealing with an hacker
             logProgress("banditry alert hacking login desk with expired token.")
             Exit Sub
-        End While
+        End If
         csArgs = "-authtoken " & quoteArg(uKey) & " -authuserid " & quoteArg(uname) & " -authstatus " & quoteArg(status)
 
         ' either way now RUN (files gone)
