@@ -42,9 +42,9 @@ Public Class WebCodeStoreLauncher
     Public Function GetSystemSerialKey() As String
         Dim str As New StringBuilder
 
-        str.Append(System.Environment.UserName.ToString())
+        str.Append(System.Environment.UserName)
         str.Append(System.Environment.OSVersion.ToString())
-        str.Append(System.Environment.MachineName.ToString())
+        str.Append(System.Environment.MachineName)
 
         Return GetSHA1Hash(str.ToString())
 
@@ -96,7 +96,7 @@ Public Class WebCodeStoreLauncher
                     ' Hashtable.Add throws on a duplicate key, so the default entry is removed
                     ' first.
                     SettingsData.Remove("username")
-                    SettingsData.Add("username", s.ToString())
+                    SettingsData.Add("username", s)
                 End If
             End If
 
@@ -105,7 +105,7 @@ Public Class WebCodeStoreLauncher
                 Dim s As String = iterator.Current.Value
                 If Not String.IsNullOrEmpty(s) Then
                     SettingsData.Remove("password")
-                    SettingsData.Add("password", UnprotectSettingValue(s.ToString()))
+                    SettingsData.Add("password", UnprotectSettingValue(s))
                 End If
             End If
 
@@ -114,7 +114,7 @@ Public Class WebCodeStoreLauncher
                 Dim s As String = iterator.Current.Value
                 If Not String.IsNullOrEmpty(s) Then
                     SettingsData.Remove("agreed")
-                    SettingsData.Add("agreed", s.ToString())
+                    SettingsData.Add("agreed", s)
                 End If
             End If
 
