@@ -359,7 +359,7 @@ Public Class WebCodeStoreLauncher
         Try
             ' These ServicePointManager settings are process-wide and stay in force for every
             ' later HttpWebRequest and WebClient in the launcher. Only TLS 1.2 is offered.
-            ServicePointManager.ServerCertificateValidationCallback = AddressOf WReq_AcceptAllCertifications
+            ServicePointManager.ServerCertificateValidationCallback = AddressOf WReq_AcceptValidCertificates
             ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
             Dim hwrequest As HttpWebRequest = HttpWebRequest.Create(URL)
             hwrequest.Accept = "*/*"
@@ -393,7 +393,7 @@ Public Class WebCodeStoreLauncher
         Return responseData
     End Function
 
-    Public Shared Function WReq_AcceptAllCertifications(ByVal sender As Object, ByVal certification As System.Security.Cryptography.X509Certificates.X509Certificate, ByVal chain As System.Security.Cryptography.X509Certificates.X509Chain, ByVal sslPolicyErrors As System.Net.Security.SslPolicyErrors) As Boolean
+    Public Shared Function WReq_AcceptValidCertificates(ByVal sender As Object, ByVal certification As System.Security.Cryptography.X509Certificates.X509Certificate, ByVal chain As System.Security.Cryptography.X509Certificates.X509Chain, ByVal sslPolicyErrors As System.Net.Security.SslPolicyErrors) As Boolean
         ' A certificate is accepted only when the chain and name checks report no policy errors at
         ' all.
         Return sslPolicyErrors = System.Net.Security.SslPolicyErrors.None
